@@ -30,7 +30,11 @@ Public MustInherit Class HexMainIntergrator
             Dim Key As RegistryKey = Helm.OpenSubKey("Helm Extensions")
             ' "Location" must hold the extensions folder, because resources and backups are found
             ' under it.
-            Return EnsureSlash(Key.GetValue("Location"))
+            Dim Location As Object = Key.GetValue("Location")
+            Key.Close()
+            Helm.Close()
+            root.Close()
+            Return EnsureSlash(Location)
         End Get
     End Property
 
@@ -62,7 +66,11 @@ Public MustInherit Class HexSharedIntergrator
             ' HexMainIntergrator.
             Dim Helm As RegistryKey = root.OpenSubKey("PW New Media")
             Dim Key As RegistryKey = Helm.OpenSubKey("Helm Extensions")
-            Return EnsureSlash(Key.GetValue("Location"))
+            Dim Location As Object = Key.GetValue("Location")
+            Key.Close()
+            Helm.Close()
+            root.Close()
+            Return EnsureSlash(Location)
         End Get
     End Property
 
