@@ -183,13 +183,13 @@ Public Class PHT_Hex1
         DoIt2(True, CPPath)
     End Sub
 
-    Private Function DoIt(ByVal Uninstall As Boolean, ByVal CPPath As String)
+    Private Sub DoIt(ByVal Uninstall As Boolean, ByVal CPPath As String)
         SimpleIntergrate("include\headerTop.asp", CPPath, "<!--#include virtual=""/include/functions.inc""-->", "<!--#include virtual=""/hex/include.asp""-->", Uninstall)
-    End Function
+    End Sub
 
-    Private Function DoIt2(ByVal Uninstall As Boolean, ByVal CPPath As String)
+    Private Sub DoIt2(ByVal Uninstall As Boolean, ByVal CPPath As String)
         SimpleIntergrate("include\footer.asp", CPPath, "Set LoginUserDetails=Nothing", "HexFinish", Uninstall)
-    End Function
+    End Sub
 
 End Class
 
@@ -226,9 +226,9 @@ Public Class PHT_Hex2
         DoIt(True, CPPath)
     End Sub
 
-    Private Function DoIt(ByVal Uninstall As Boolean, ByVal CPPath As String)
+    Private Sub DoIt(ByVal Uninstall As Boolean, ByVal CPPath As String)
         SimpleIntergrate("default.asp", CPPath, "EndOptionLayout", "HexMainMenuIcons", Uninstall, True)
-    End Function
+    End Sub
 
 End Class
 
@@ -264,9 +264,9 @@ Public Class PHT_Hex3
         DoIt(True, CPPath)
     End Sub
 
-    Private Function DoIt(ByVal Uninstall As Boolean, ByVal CPPath As String)
+    Private Sub DoIt(ByVal Uninstall As Boolean, ByVal CPPath As String)
         SimpleIntergrate("user.asp", CPPath, "EndOptionLayout", "HexMainMenuIcons", Uninstall, True)
-    End Function
+    End Sub
 
 End Class
 
@@ -390,7 +390,7 @@ Public Class PHT_Hex5
         DoIt(True, CPPath)
     End Sub
 
-    Private Function DoIt(ByVal Uninstall As Boolean, ByVal CPPath As String)
+    Private Sub DoIt(ByVal Uninstall As Boolean, ByVal CPPath As String)
         ' Two anchor spellings, with and without a space before domains, cover both forms of the
         ' call. Neither contains the other, so a single occurrence gets only one marker.
         SimpleIntergrate2("resourcesetting.asp", CPPath, "MaxSecureFolder, "" domains""", "MaxSecureFolder, ""domains""", "HexWebResourceSettings", Uninstall)
@@ -398,7 +398,7 @@ Public Class PHT_Hex5
         ' It must stay before the next call, which inserts after the longer anchor.
         SimpleIntergrate("resourceusage.asp", CPPath, "OutputLimit ""Secure Folder Installations"", aLimits", "HexWebResourceUsage", True)
         SimpleIntergrate("resourceusage.asp", CPPath, "OutputLimit ""Secure Folder Installations"", aLimits, hideLimit", "HexWebResourceUsage", Uninstall)
-    End Function
+    End Sub
 
     Protected Sub SimpleIntergrate2(ByVal File As String, ByVal CPPath As String, ByVal FindString As String, ByVal FindString2 As String, ByVal ReplaceString As String, ByVal Uninstall As Boolean, Optional ByVal Before As Boolean = False, Optional ByVal NoLineBreak As Boolean = False)
         Dim x2 As FileInfo = New FileInfo(EnsureSlash(CPPath) & File)
@@ -469,9 +469,9 @@ Public Class PHT_Hex6
         DoIt(True, CPPath)
     End Sub
 
-    Private Function DoIt(ByVal Uninstall As Boolean, ByVal CPPath As String)
+    Private Sub DoIt(ByVal Uninstall As Boolean, ByVal CPPath As String)
         SimpleIntergrate("reports.asp", CPPath, "Type=DOMAIN"", ""option_Reports""", "HexReports", Uninstall)
-    End Function
+    End Sub
 
 
 End Class
@@ -508,10 +508,10 @@ Public Class PHT_Hex7
         DoIt(True, CPPath)
     End Sub
 
-    Private Function DoIt(ByVal Uninstall As Boolean, ByVal CPPath As String)
+    Private Sub DoIt(ByVal Uninstall As Boolean, ByVal CPPath As String)
         SimpleIntergrate("siteProperties.asp", CPPath, "AddFormCheckBoxRow ""ParentPathsEnabled""", "If Hex329_Parent(ParentPathsEnabled) Then ", Uninstall, True, True)
         SimpleIntergrate("siteProperties.asp", CPPath, "AddFormTextBoxRow ""WebForwardingURL""", "If Hex329_Forward(WebForwardingURL) Then ", Uninstall, True, True)
         SimpleIntergrate("siteProperties.asp", CPPath, "AddFormTextAreaRow ""DefaultDocs""", "If Hex329_DefDocs(DefaultDocs) Then ", Uninstall, True, True)
-    End Function
+    End Sub
 
 End Class
